@@ -4,6 +4,8 @@
 Public Class MainTests
     Private Const Central = "DB_1C8_1", Local = "SynStocksTest"
     Private Const Stocks = "SELECT * FROM PreStock ORDER BY IDStock"
+    Private Const Provider = "SQLOLEDB.1;Data Source=localhost;User ID=synstocks;Password=synstocks;Initial Catalog="
+    Private Const Login = "Server=localhost;User ID=synstocks;Password=synstocks;Database="
     Private Shared ReadOnly Built As String = Path.GetFullPath(Path.Combine(AppContext.BaseDirectory, "../../../../../src/bin/Debug/net48"))
     Private ReadOnly Folder As String = Directory.CreateTempSubdirectory("synstocks").FullName
 
@@ -15,11 +17,9 @@ Public Class MainTests
         File.WriteAllText(Path.Combine(Folder, "Cashier.ini"), $"[SQLServerCentral]{vbLf}Provider={Provider}{Central}{vbLf}[SQLServer]{vbLf}Provider={Provider}{Local}{vbLf}")
     End Sub
 
-    Private Const Provider = "SQLOLEDB.1;Data Source=localhost;User ID=synstocks;Password=synstocks;Initial Catalog="
-
     ' Runs sql and gives back its rows: values apart by spaces, rows by "|".
     Private Shared Function Query(database As String, sql As String) As String
-        Using connection As New MySqlConnection($"Server=localhost;User ID=synstocks;Password=synstocks;Database={database}")
+        Using connection As New MySqlConnection(Login & database)
             connection.Open()
             Using reader = New MySqlCommand(sql, connection).ExecuteReader()
                 Dim rows As New List(Of String)
@@ -59,12 +59,12 @@ Public Class MainTests
     Public Sub AnotherCopyRunningExits1()
         Sale("K1")
         Query(Central, "INSERT INTO PreConditions VALUES (1, 'rule')")
-        Using holder As New MySqlConnection($"Server=localhost;User ID=synstocks;Password=synstocks;Database={Local}")
+        Using holder As New MySqlConnection(Login & Local)
             holder.Open()
             Call New MySqlCommand("LOCK TABLES retail WRITE", holder).ExecuteNonQuery()
             Dim first = Start()
             ' The first copy is past its own check once it waits for retail.
-            While Query("", "SELECT COUNT(*) FROM information_schema.PROCESSLIST WHERE INFO LIKE 'select SCash%'") = "0"
+            While Not first.HasExited AndAlso Query("", "SELECT COUNT(*) FROM information_schema.PROCESSLIST WHERE INFO LIKE 'select SCash%'") = "0"
                 Thread.Sleep(100)
             End While
             Assert.Equal(1, Run().Code)

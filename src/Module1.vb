@@ -228,13 +228,6 @@ Module Module1
         End If
         oRecordsetRead.Close()
 
-        For Each TableName In {"[PrePresent]", "PreConditions", "PreSklad"}
-
-            oCommand.ActiveConnection = LocalConnectionString
-            oCommand.CommandText = "delete from " & TableName
-            oCommand.Execute()
-        Next
-
         For Each TableName In {"PreConditions", "[PrePresent]", "PreSklad"}
             Console.WriteLine("Заполняем " & TableName)
             oRecordsetRead.ActiveConnection = ServerConnectionString
@@ -282,12 +275,19 @@ Module Module1
                 oRecordsetWrite.Close()
 
                 oCommand.ActiveConnection = LocalConnectionString
+                oCommand.CommandText = "delete from " & TableName
+                oCommand.Execute()
+                oCommand.ActiveConnection = LocalConnectionString
                 oCommand.CommandText = "INSERT INTO " & TableName & " SELECT * FROM a" & LastSCash & " a"
                 oCommand.Properties.Item("Command Time Out").Value = 120
                 oCommand.Execute()
 
                 oCommand.ActiveConnection = LocalConnectionString
                 oCommand.CommandText = "drop table a" & LastSCash
+                oCommand.Execute()
+            Else
+                oCommand.ActiveConnection = LocalConnectionString
+                oCommand.CommandText = "delete from " & TableName
                 oCommand.Execute()
             End If
             oRecordsetRead.Close()
@@ -337,7 +337,7 @@ log_:
         oRecordsetRead.CacheSize = 10000
         oRecordsetRead.Open()
 
-        MaxDate = oRecordsetRead.Fields(0).Value
+        If Not IsDBNull(oRecordsetRead.Fields(0).Value) Then MaxDate = oRecordsetRead.Fields(0).Value
 
         If LastMD5 = "" Then
             CheckUpdateTable = False

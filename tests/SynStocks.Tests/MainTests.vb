@@ -114,8 +114,20 @@ Public Class MainTests
     End Sub
 
     <Fact>
+    Public Sub FailedCentralReadKeepsLocalStores()
+        Sale("K1")
+        Query(Local, "INSERT INTO PreSklad VALUES (1, 'old')")
+        Query(Central, "INSERT INTO PreConditions VALUES (3, 'rule'); DROP TABLE PreSklad")
+        Assert.Equal(1, Run().Code)
+        Assert.Equal("1 old", Query(Local, "SELECT * FROM PreSklad"))
+    End Sub
+
+    <Fact>
     Public Sub CentralUnchangedSyncsOnlyPreStock()
         Sale("K1")
+        Query(Local, "INSERT INTO PreSklad VALUES (1, 'old')")
+        Assert.Equal(0, Run().Code) ' central not written since its tables were made: no last write time, copies all the same
+        Assert.Equal("", Query(Local, "SELECT * FROM PreSklad"))
         Query(Central, "INSERT INTO PreProduct VALUES (1, 'p')")
         Assert.Equal(0, Run().Code)
         Query(Local, "INSERT INTO PreProduct VALUES (2, 'local')")

@@ -82,12 +82,12 @@ Module Module1
             oRecordsetWrite.CacheSize = 10000
             oRecordsetWrite.Open()
 
-            Dim Buffer = oRecordsetRead.Fields.Count
+            Dim FieldCount = oRecordsetRead.Fields.Count
             Count = 0
             oRecordsetRead.MoveFirst()
             While Not oRecordsetRead.EOF
                 oRecordsetWrite.AddNew()
-                For i = 0 To Buffer - 1
+                For i = 0 To FieldCount - 1
                     oRecordsetWrite.Fields(oRecordsetRead.Fields(i).Name).Value = oRecordsetRead.Fields(i).Value
                 Next
                 Count = Count + 1
@@ -145,12 +145,12 @@ Module Module1
                 oRecordsetWrite.CacheSize = 10000
                 oRecordsetWrite.Open()
 
-                Dim Buffer = oRecordsetRead.Fields.Count
+                Dim FieldCount = oRecordsetRead.Fields.Count
                 Count = 0
                 oRecordsetRead.MoveFirst()
                 While Not oRecordsetRead.EOF
                     oRecordsetWrite.AddNew()
-                    For i = 0 To Buffer - 1
+                    For i = 0 To FieldCount - 1
                         oRecordsetWrite.Fields(oRecordsetRead.Fields(i).Name).Value = oRecordsetRead.Fields(i).Value
                     Next
                     oRecordsetRead.MoveNext()
@@ -197,11 +197,11 @@ Module Module1
             oRecordsetWrite.CacheSize = 10000
             oRecordsetWrite.Open()
 
-            Dim Buffer = oRecordsetRead.Fields.Count
+            Dim FieldCount = oRecordsetRead.Fields.Count
             Count = 0
             While Not oRecordsetRead.EOF
                 oRecordsetWrite.AddNew()
-                For i = 0 To Buffer - 1
+                For i = 0 To FieldCount - 1
                     oRecordsetWrite.Fields(oRecordsetRead.Fields(i).Name).Value = oRecordsetRead.Fields(i).Value
                 Next
                 Count = Count + 1
@@ -256,12 +256,12 @@ Module Module1
                 oRecordsetWrite.CacheSize = 10000
                 oRecordsetWrite.Open()
 
-                Dim Buffer = oRecordsetRead.Fields.Count
+                Dim FieldCount = oRecordsetRead.Fields.Count
 
                 Count = 0
                 While Not oRecordsetRead.EOF
                     oRecordsetWrite.AddNew()
-                    For i = 0 To Buffer - 1
+                    For i = 0 To FieldCount - 1
                         oRecordsetWrite.Fields(oRecordsetRead.Fields(i).Name).Value = oRecordsetRead.Fields(i).Value
                     Next
                     Count = Count + 1

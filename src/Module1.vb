@@ -322,9 +322,9 @@ log_:
         Dim DBName As String = "DB_1C8_1"
         Dim ConnectionParts As String() = ServerConnectionString.Split(";"c)
 
-        Dim LastMD5 As String = ""
+        Dim LastMaxDate As String = ""
         If System.IO.File.Exists(FullFileName) Then
-            LastMD5 = System.IO.File.ReadAllText(FullFileName)
+            LastMaxDate = System.IO.File.ReadAllText(FullFileName)
         Else
             CheckUpdateTable = False
         End If
@@ -339,10 +339,10 @@ log_:
 
         If Not IsDBNull(oRecordsetRead.Fields(0).Value) Then MaxDate = oRecordsetRead.Fields(0).Value
 
-        If LastMD5 = "" Then
+        If LastMaxDate = "" Then
             CheckUpdateTable = False
         Else
-            If (MaxDate.ToString("yyyy-MM-dd HH:mm:ss") <> LastMD5) Then
+            If (MaxDate.ToString("yyyy-MM-dd HH:mm:ss") <> LastMaxDate) Then
                 CheckUpdateTable = False
             Else
                 CheckUpdateTable = True

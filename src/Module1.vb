@@ -36,10 +36,10 @@ Module Module1
         oRecordsetWrite = CreateObject("ADODB.Recordset")
         oCommand = CreateObject("ADODB.Command")
         sb = New StringBuilder(500)
-        Dim Res = GetPrivateProfileString("SQLServerCentral", "Provider", "", sb, sb.Capacity, (Directory.GetCurrentDirectory() & "\" & "Cashier.ini"))
+        GetPrivateProfileString("SQLServerCentral", "Provider", "", sb, sb.Capacity, (Directory.GetCurrentDirectory() & "\" & "Cashier.ini"))
         ServerConnectionString = "Provider =" & sb.ToString
 
-        Res = GetPrivateProfileString("SQLServer", "Provider", "", sb, sb.Capacity, (Directory.GetCurrentDirectory() & "\" & "Cashier.ini"))
+        GetPrivateProfileString("SQLServer", "Provider", "", sb, sb.Capacity, (Directory.GetCurrentDirectory() & "\" & "Cashier.ini"))
         LocalConnectionString = "Provider =" & sb.ToString
         sb = Nothing
 
@@ -320,7 +320,6 @@ log_:
 
     Public Function CheckUpdateTable() As Boolean
         Dim DBName As String = "DB_1C8_1"
-        Dim ConnectionParts As String() = ServerConnectionString.Split(";"c)
 
         Dim LastMaxDate As String = ""
         If System.IO.File.Exists(FullFileName) Then
